@@ -471,6 +471,11 @@ namespace DravaZa
             return DoCallRestPut(parUrl, "27020", parJsonItem, parWampCompression, parDlgRestDeviceResult, null);
         }
 
+        public RestDeviceResult DoCallRestPut(string parUrl, string parPort, JsonItem parJsonItem, string parWampCompression, RestDeviceResultHandler parDlgRestDeviceResult)
+        {
+            return DoCallRestPut(parUrl, parPort, parJsonItem, parWampCompression, parDlgRestDeviceResult, null);
+        }
+
         public RestDeviceResult DoCallRestPut(string parUrl, string parPort, JsonItem parJsonItem, string parWampCompression, RestDeviceResultHandler parDlgRestDeviceResult, object parTag)
         {
             try

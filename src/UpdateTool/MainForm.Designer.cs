@@ -272,6 +272,12 @@ namespace UpdateTool
 
         private void DlgGetOriginalSnapListResult(bool parResult)
         {
+            if (this.InvokeRequired == true)
+            {
+                this.Invoke(new UpdateStepResultHandler(DlgGetOriginalSnapListResult), new object[] { parResult });  // so to solve the cross thread problem
+                return;
+            }
+
             ProgressBarStop();
 
             if (parResult == true)
@@ -395,6 +401,12 @@ namespace UpdateTool
 
         private void DlgSetAutoUpdateResult(bool parResult)
         {
+            if (this.InvokeRequired == true)
+            {
+                this.Invoke(new UpdateStepResultHandler(DlgSetAutoUpdateResult), new object[] { parResult });  // so to solve the cross thread problem
+                return;
+            }
+
             if (parResult == true)
             {
                 StartNextUpdateStep();   // Update Start for first item in list
@@ -549,6 +561,12 @@ namespace UpdateTool
 
         private void DlgStepStateInfo(string parText, string parStatus, bool parConnect, TypeProgressAction parProgressAction, int parProgressValue)
         {
+            if (this.InvokeRequired == true)
+            {
+                this.Invoke(new UpdateStepStateInfoHandler(DlgStepStateInfo), new object[] { parText, parStatus, parConnect, parProgressAction, parProgressValue });  // so to solve the cross thread problem
+                return;
+            }
+
             if (this.updateCancel == true)
             {
                 AfterCancel();
