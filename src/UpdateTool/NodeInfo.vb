@@ -57,7 +57,7 @@ Public Class NodeInfo
         Dim streamre As StreamReader
         Dim versioninfo As System.Diagnostics.FileVersionInfo
         ' 更新するファイル名のチェック
-        If filename.Equals(String.Empty) Then
+        If String.IsNullOrEmpty(filename) Then
             errordata = ERRORID001
             Return False
         End If
