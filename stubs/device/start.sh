@@ -6,7 +6,7 @@ here=$(cd "$(dirname "$0")" && pwd)
 cert=$here/out/cert
 if [ ! -f "$cert/cert.pem" ]; then
   mkdir -p "$cert"
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=device stand-in $(date +%s%N)" \
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=127.0.0.1/O=device stand-in $(date +%s%N)" \
     -addext subjectAltName=IP:127.0.0.1 -keyout "$cert/key.pem" -out "$cert/cert.pem" 2>/dev/null
   cert-sync --quiet --user "$cert/cert.pem" > /dev/null
 fi
