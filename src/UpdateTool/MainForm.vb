@@ -11,8 +11,7 @@ Public Class MainForm
         cmdvalue = My.Application.CommandLineArgs
         If cmdvalue.Count < 3 Then
             MsgBox(MSGID0004, MsgBoxStyle.SystemModal Or MsgBoxStyle.Critical, Me.Text)
-            Me.Close()
-            Exit Sub
+            End
         End If
         GApplicationFileName = cmdvalue(0)
         GApplicationPath = cmdvalue(1)
