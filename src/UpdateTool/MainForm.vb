@@ -88,7 +88,8 @@ Public Class MainForm
 
         If FileArrayList.Count = 0 Then
             MsgBox(MSGID0001, MsgBoxStyle.SystemModal Or MsgBoxStyle.Exclamation, WindowTitle)
-            Me.Close()
+            ' 設定画面から呼ばれた場合も、設定画面を閉じた後に終了する
+            Me.BeginInvoke(New System.Windows.Forms.MethodInvoker(AddressOf Me.Close))
         ElseIf updatecount = 0 Then
             MsgBox(MSGID5001, MsgBoxStyle.SystemModal Or MsgBoxStyle.Information, WindowTitle)
             SetButtonMode(BUTTONMODENOWPROCESS)
