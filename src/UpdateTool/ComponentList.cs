@@ -198,8 +198,8 @@ namespace UpdateTool
         /// is unset or equal, the minors are equal, the installed first patch is unset or equal,
         /// and the second patch is unset on either side or equal. Otherwise it walks major, minor,
         /// first patch and second patch, and returns true at the first level where the installed
-        /// part is set and lower than the target. Example: installed 1.2.3 against target 1.3.0 passes the first check, the majors
-        /// match and 2 &lt; 3, so the result is true.
+        /// part is set and lower than the target. Example: installed 1.2.3 against target 1.3.0
+        /// passes the first check, the majors match and 2 &lt; 3, so the result is true.
         /// </summary>
         public bool CompareVersion(ComponentTargetItem parComponentTargetItem)
         {
