@@ -1,4 +1,4 @@
-// Stand-in for the DALI PRO 2 IoT controller, which can't be had here: only the REST routes that
+// Stand-in for the lighting controller that UpdateTool updates, which can't be had here: only the REST routes that
 // RestDeviceAdapter and the update steps of UpdateTool call, with the device's state kept in memory.
 // Options: --urls https://127.0.0.1:443  --users admin:admin:admin,viewer:viewer:  (name:password:role)
 //          --clockOffset <minutes>  --snaps <snap list file>  --installSeconds <seconds>
