@@ -44,6 +44,7 @@ namespace DravaZa
         private bool flagNoAuthHeader = false;
 
         private static readonly HashSet<string> trustedDeviceHosts = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+        private static readonly Dictionary<string, string> pinnedDeviceCertificates = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
         private static bool certificateCallbackRegistered = false;
 
         private int restTimeOut = 10000;
@@ -113,7 +114,8 @@ namespace DravaZa
         {
         }
 
-        // The device uses its own certificate; it is accepted for the device host only
+        // The device uses its own certificate; it is accepted for the device host only, and only the
+        // certificate that the host showed first
         private void TrustDeviceCertificate()
         {
             lock (trustedDeviceHosts)
@@ -135,7 +137,10 @@ namespace DravaZa
             if (request == null || request.RequestUri == null) return false;
             lock (trustedDeviceHosts)
             {
-                return trustedDeviceHosts.Contains(request.RequestUri.Host) || trustedDeviceHosts.Contains(request.RequestUri.Authority);
+                if (!trustedDeviceHosts.Contains(request.RequestUri.Host) && !trustedDeviceHosts.Contains(request.RequestUri.Authority)) return false;
+                string certHash = cert.GetCertHashString();
+                if (!pinnedDeviceCertificates.ContainsKey(request.RequestUri.Authority)) pinnedDeviceCertificates[request.RequestUri.Authority] = certHash;
+                return pinnedDeviceCertificates[request.RequestUri.Authority] == certHash;
             }
         }
 
@@ -234,7 +239,11 @@ namespace DravaZa
                     {
                         httpCancellationTokenSource = new CancellationTokenSource();
                         Task<HttpResponseMessage> taskA = httpClient.PostAsync("https://" + ipAddress + "/auth/login", content, httpCancellationTokenSource.Token);
-                        taskA.Wait(restTimeOut);
+                        if (!taskA.Wait(restTimeOut))
+                        {
+                            httpCancellationTokenSource.Cancel();
+                            return false;
+                        }
                         response = taskA.Result;
                         httpCancellationTokenSource = null;
                     }
@@ -439,7 +448,7 @@ namespace DravaZa
                                         if (func.bodyAsBinary != null)
                                         {
                                             func.typeBody = RestDeviceResult.TypeBody.File;
-                                            func.fileName = message.Content.Headers.ContentDisposition.FileName.Replace("\"", "");
+                                            func.fileName = message.Content.Headers.ContentDisposition?.FileName?.Replace("\"", "");
                                         }
                                     }
                                     else if (message.Content.Headers.ContentType.MediaType == "application/json")
@@ -483,6 +492,7 @@ namespace DravaZa
                 switch (connectionMode)
                 {
                     case TypeConnectionMode.Http:
+                        if (!CheckConnection()) return new RestDeviceResult(RestDeviceResult.TypeResult.Error);
                         string strBody = string.Empty;
                         if (parJsonItem != null)
                         {
@@ -492,7 +502,7 @@ namespace DravaZa
 
                         httpCancellationTokenSource = new CancellationTokenSource();
                         Task<HttpResponseMessage> task = httpClient.PutAsync(http + "://" + ipAddress + parUrl, content, httpCancellationTokenSource.Token);
-                        task.Wait(restTimeOut);
+                        if (!task.Wait(restTimeOut)) httpCancellationTokenSource.Cancel();
                         httpCancellationTokenSource = null;
                         if (task.Status == TaskStatus.RanToCompletion)
                         {
@@ -544,6 +554,7 @@ namespace DravaZa
             switch (connectionMode)
             {
                 case TypeConnectionMode.Http:
+                    if (!CheckConnection()) return new RestDeviceResult(RestDeviceResult.TypeResult.Error);
                     string strBody = string.Empty;
                     if (parJsonItem != null)
                     {
@@ -553,7 +564,7 @@ namespace DravaZa
 
                     httpCancellationTokenSource = new CancellationTokenSource();
                     Task<HttpResponseMessage> task = httpClient.PostAsync(http + "://" + ipAddress + parUrl, content, httpCancellationTokenSource.Token);
-                    task.Wait(restTimeOut);
+                    if (!task.Wait(restTimeOut)) httpCancellationTokenSource.Cancel();
                     httpCancellationTokenSource = null;
                     if (task.Status == TaskStatus.RanToCompletion)
                     {
@@ -586,11 +597,12 @@ namespace DravaZa
             switch (connectionMode)
             {
                 case TypeConnectionMode.Http:
+                    if (!CheckConnection()) return new RestDeviceResult(RestDeviceResult.TypeResult.Error);
                     HttpContent content = new ByteArrayContent(parBinary);
 
                     httpCancellationTokenSource = new CancellationTokenSource();
                     Task<HttpResponseMessage> task = httpClient.PostAsync(http + "://" + ipAddress + parUrl, content, httpCancellationTokenSource.Token);
-                    task.Wait(restTimeOut);
+                    if (!task.Wait(restTimeOut)) httpCancellationTokenSource.Cancel();
                     httpCancellationTokenSource = null;
                     if (task.Status == TaskStatus.RanToCompletion)
                     {
@@ -621,6 +633,7 @@ namespace DravaZa
             switch (connectionMode)
             {
                 case TypeConnectionMode.Http:
+                    if (!CheckConnection()) return false;
                     HttpContent content = new StringContent(string.Empty, Encoding.UTF8, "application/json");
 
                     httpCancellationTokenSource = new CancellationTokenSource();
@@ -652,7 +665,7 @@ namespace DravaZa
 
                         httpCancellationTokenSource = new CancellationTokenSource();
                         Task<HttpResponseMessage> task = httpClient.PostAsync(http + "://" + ipAddress + parUrl, form, httpCancellationTokenSource.Token);
-                        task.Wait(60000);
+                        if (!task.Wait(60000)) httpCancellationTokenSource.Cancel();
                         httpCancellationTokenSource = null;
                         if (task.Status == TaskStatus.RanToCompletion)
                         {
@@ -689,6 +702,7 @@ namespace DravaZa
             switch (connectionMode)
             {
                 case TypeConnectionMode.Http:
+                    if (!CheckConnection()) return new RestDeviceResult(RestDeviceResult.TypeResult.Error);
                     string strBody = string.Empty;
                     if (parJsonItem != null)
                     {
@@ -700,8 +714,8 @@ namespace DravaZa
 
                     HttpRequestMessage message = new HttpRequestMessage(new HttpMethod("PATCH"), http + "://" + ipAddress + parUrl);
                     message.Content = content;
-                    var task = httpClient.SendAsync(message);
-                    task.Wait(restTimeOut);
+                    var task = httpClient.SendAsync(message, httpCancellationTokenSource.Token);
+                    if (!task.Wait(restTimeOut)) httpCancellationTokenSource.Cancel();
                     httpCancellationTokenSource = null;
                     if (task.Status == TaskStatus.RanToCompletion)
                     {
@@ -738,10 +752,11 @@ namespace DravaZa
             switch (connectionMode)
             {
                 case TypeConnectionMode.Http:
+                    if (!CheckConnection()) return new RestDeviceResult(RestDeviceResult.TypeResult.Error);
                     httpCancellationTokenSource = new CancellationTokenSource();
 
                     Task<HttpResponseMessage> task = httpClient.DeleteAsync(http + "://" + ipAddress + parUrl, httpCancellationTokenSource.Token);
-                    task.Wait(restTimeOut);
+                    if (!task.Wait(restTimeOut)) httpCancellationTokenSource.Cancel();
                     httpCancellationTokenSource = null;
                     if (task.Status == TaskStatus.RanToCompletion)
                     {
@@ -817,10 +832,10 @@ namespace DravaZa
                                 {
                                     if (Path.GetFullPath(fileFullName).StartsWith("C:\\Temp\\", StringComparison.OrdinalIgnoreCase))
                                     {
-                                        BinaryWriter writer = new BinaryWriter(System.IO.File.OpenWrite(fileFullName));
-                                        writer.Write(parRestDeviceResult.bodyAsBinary);
-                                        writer.Flush();
-                                        writer.Close();
+                                        using (BinaryWriter writer = new BinaryWriter(System.IO.File.Create(fileFullName)))
+                                        {
+                                            writer.Write(parRestDeviceResult.bodyAsBinary);
+                                        }
                                     }
                                 }
                                 catch

@@ -72,10 +72,10 @@ namespace DravaZa
                             {
                                 if (Path.GetFullPath(fileFullName).StartsWith("C:\\Temp\\", StringComparison.OrdinalIgnoreCase))
                                 {
-                                    BinaryWriter writer = new BinaryWriter(System.IO.File.OpenWrite(fileFullName));
-                                    writer.Write(bodyAsBinary);
-                                    writer.Flush();
-                                    writer.Close();
+                                    using (BinaryWriter writer = new BinaryWriter(System.IO.File.Create(fileFullName)))
+                                    {
+                                        writer.Write(bodyAsBinary);
+                                    }
                                 }
                             }
                             catch
