@@ -346,10 +346,13 @@ namespace Common
                                             }
                                             else
                                             {
-                                                // A quote right after a backslash is an escaped
-                                                // quote: the backslash is replaced by the quote
-                                                // character and the string goes on.
-                                                if (text.Length > 0 && text[text.Length - 1] == '\\')
+                                                // A quote right after an odd number of
+                                                // backslashes is an escaped quote: the last
+                                                // backslash is replaced by the quote character and
+                                                // the string goes on.
+                                                int backslashes = 0;
+                                                while (backslashes < text.Length && text[text.Length - 1 - backslashes] == '\\') backslashes++;
+                                                if (backslashes % 2 == 1)
                                                 {
                                                     text.Remove(text.Length - 1, 1);
                                                     text.Append('\"');
@@ -418,25 +421,26 @@ namespace Common
                                     FinishActualPropertyItem(actualItem, text);
                                 }
                                 text = null;
+                                actualItem = null;
                                 mode = ModeType.Nothing;
                                 continue;
                             }
-                        // Inside a quoted value the bracket is kept only once a buffer exists.
-                        // Outside quotes with no waiting property, '[' starts a new root array.
+                        // Inside a quoted value the bracket is kept as text.
+                        // Outside quotes, '[' starts a new root array when none is being built.
                         // After "key": it turns that property into an array and makes it the
-                        // current node.
+                        // current node; inside an array it starts a new array element.
                         case '[':
                             {
                                 if (mode == ModeType.ValueStartString)
                                 {
                                     if (text == null)
                                     {
-                                        continue;
+                                        text = new StringBuilder();
                                     }
                                     text.Append(chars[i]);
                                     continue;
                                 }
-                                if (actualItem == null)
+                                if (jsonItem == null)
                                 {
                                     jsonItem = new JsonItem();
                                     jsonItem.jsonType = JsonItem.JsonType.Array;
@@ -448,7 +452,7 @@ namespace Common
                                 mode = ModeType.ArrayStart;
                                 if (actualItem == null)
                                 {
-                                    continue;
+                                    actualItem = new JsonItem(nodeItem, JsonItem.JsonItemType.Property);
                                 }
                                 actualItem.jsonItemType = JsonItem.JsonItemType.Array;
                                 nodeItem = actualItem;
@@ -465,10 +469,17 @@ namespace Common
                                 {
                                     if (text == null)
                                     {
-                                        continue;
+                                        text = new StringBuilder();
                                     }
                                     text.Append(chars[i]);
                                     continue;
+                                }
+
+                                if (actualItem != null && mode == ModeType.ValueStart)
+                                {
+                                    FinishActualPropertyItem(actualItem, text);
+                                    text = null;
+                                    mode = ModeType.Nothing;
                                 }
 
                                 // A ']' while the current node is not an array is ignored.
@@ -510,18 +521,18 @@ namespace Common
                     // Only characters the switch does not handle get here, since every case ends
                     // with continue. In an array, a non-space character outside any token starts
                     // an unquoted element such as 1 or true.
-                    if (mode == ModeType.Nothing && text == null && chars[i] != ' ' && nodeItem != null && nodeItem.jsonItemType == JsonItem.JsonItemType.Array)
+                    if (mode == ModeType.Nothing && text == null && chars[i] != ' ' && chars[i] != '\t' && nodeItem != null && nodeItem.jsonItemType == JsonItem.JsonItemType.Array)
                     {
                         mode = ModeType.ValueStart;
                         actualItem = new JsonItem(nodeItem, JsonItem.JsonItemType.Property);
                     }
 
-                    // Collects characters for names and values; until a buffer exists spaces are
-                    // skipped, so leading spaces before an unquoted value or after a value's
+                    // Collects characters for names and values; until a buffer exists spaces and
+                    // tabs are skipped, so leading ones before an unquoted value or after a value's
                     // opening quote are dropped.
                     if (mode == ModeType.PropertyStart || mode == ModeType.PropertyEqual || mode == ModeType.ValueStartString || mode == ModeType.ValueStart || mode == ModeType.ArrayStart)
                     {
-                        if (text == null && chars[i] != ' ')
+                        if (text == null && chars[i] != ' ' && chars[i] != '\t')
                         {
                             // First character of the first element of an unquoted nested array,
                             // e.g. the 1 in "a":[1,2]: create that element's item.

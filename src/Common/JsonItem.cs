@@ -209,7 +209,7 @@ namespace Common
           {
             if (list[i].jsonItemType == JsonItem.JsonItemType.Array)
             {
-              if ( (list[i].list.Count > 0) && (list[i].list[0].propertyType != JsonItem.PropertyType.String) )
+              if ( (list[i].Count > 0) && (list[i].list[0].propertyType != JsonItem.PropertyType.String) )
               {
                 return false;
               }
@@ -609,7 +609,7 @@ namespace Common
           {
             case JsonItem.PropertyType.String:
               parText.Append('\"');
-              parText.Append(valueString);
+              parText.Append(valueString.Replace("\\", "\\\\").Replace("\"", "\\\"").Replace("\n", "\\n").Replace("\r", "\\r").Replace("\t", "\\t"));
               parText.Append('\"');
               break;
 

@@ -141,6 +141,17 @@ public class RulesTests
         Assert.Null(converter.Parse(ref part));
         part = "5}";
         Assert.Equal(5, converter.Parse(ref part).GetPropertyInt("a", 0));
+
+        text = "{\"s\": \"[x]\", \"p\": \"C:\\\\\", \"t\":\t\"v\", \"m\": [[1, 2], [3]], \"e\": [\"a\", {\"x\": 4}]}";
+        item = new JsonConverter().Parse(ref text);
+        Assert.Equal(("[x]", "C:\\\\", "v"), (item.GetPropertyString("s"), item.GetPropertyString("p"), item.GetPropertyString("t")));
+        var m = item.GetPropertyArray("m");
+        Assert.Equal((2, 2, "2", "3"), (m.Count, m.GetItem(0).Count, m.GetItem(0).GetItem(1).valueString, m.GetItem(1).GetItem(0).valueString));
+        var e = item.GetPropertyArray("e");
+        Assert.Equal(("a", 4), (e.GetArrayItemAsString(0), e.GetArrayItemAsCollection(1).GetPropertyInt("x", 0)));
+        text = "[1, true]";
+        var root = new JsonConverter().Parse(ref text);
+        Assert.Equal(("true", JsonItem.PropertyType.Bool), (root.GetItem(1).valueString, root.GetItem(1).propertyType));
     }
 
     [Fact]
@@ -150,9 +161,13 @@ public class RulesTests
         settings.BuildAddProperty("dateTime", "2026-12-18 10:00:00 UTC");
         settings.BuildAddProperty("dateTimeIsSynchronizedToNtp", false);
         settings.BuildAddProperty("count", 3);
+        settings.BuildAddProperty("note", "say \"hi\"\nC:\\");
+        settings.BuildAddProperty("list", new JsonItem(null, JsonItem.JsonItemType.Array));
+        Assert.True(settings.BuildAddArrayItem("list", "x"));
         var body = new JsonItem();
         body.BuildAddProperty("generalSettings", settings);
         string text = body.ToJsonString();
+        Assert.Contains("\"note\": \"say \\\"hi\\\"\\nC:\\\\\",", text);
         var back = new JsonConverter().Parse(ref text).GetPropertySubJson("generalSettings");
         Assert.Equal(("2026-12-18 10:00:00 UTC", false, 3), (back.GetPropertyString("dateTime"), back.GetPropertyBool("dateTimeIsSynchronizedToNtp", true), back.GetPropertyInt("count", 0)));
     }
