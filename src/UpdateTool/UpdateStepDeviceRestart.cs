@@ -51,11 +51,19 @@ namespace UpdateTool
     public bool Cancel()
     {
       flagCancel = true; // async stop
-      if (delayTimer != null)
+      lock (this)
       {
-        delayTimer.Dispose();
-        delayTimer = null; // if exist, stop delay timer direct
-        return true;
+        if (delayTimer != null)
+        {
+          delayTimer.Dispose();
+          delayTimer = null; // if exist, stop delay timer direct
+          delayTimeCount = 0;
+          if (dlgUpdateStepResult != null)
+          {
+            dlgUpdateStepResult(false);
+          }
+          return true;
+        }
       }
       return false;
     }
@@ -98,13 +106,15 @@ namespace UpdateTool
       if ((delayTimeCount >= delayTime) || (flagCancel == true))
       {
         // delay done 
-        if (delayTimer != null)
+        lock (this)
         {
-          delayTimer.Dispose();
-          delayTimer = null;
+          if (delayTimer != null)
+          {
+            delayTimer.Dispose();
+            delayTimer = null;
+          }
         }
         delayTimeCount = 0;
-        flagCancel = false;
         if (restDeviceAdapter.IpAddress == "192.168.8.1")
         {
           MessageBox.Show("Has the connection to the controller been restored?", "Connection", MessageBoxButtons.OK);
@@ -113,6 +123,7 @@ namespace UpdateTool
         {
           dlgUpdateStepResult(!flagCancel);
         }
+        flagCancel = false;
       }
     }
   }

@@ -56,10 +56,12 @@ namespace UpdateTool
                 }
             }
 
-            if (delayTimer != null) {
-                delayTimer.Dispose();
-                delayTimer = null;
-                flagResult = true;
+            lock (this) {
+                if (delayTimer != null) {
+                    delayTimer.Dispose();
+                    delayTimer = null;
+                    flagResult = true;
+                }
             }
             return flagResult;
         }
@@ -73,9 +75,11 @@ namespace UpdateTool
         private void DlgTryConnect(Object state) {
             bool flagWaitState = false;
 
-            if (delayTimer != null) {
-                delayTimer.Dispose();
-                delayTimer = null;
+            lock (this) {
+                if (delayTimer != null) {
+                    delayTimer.Dispose();
+                    delayTimer = null;
+                }
             }
 
             if (this.flagCancel == true) {
@@ -164,6 +168,9 @@ namespace UpdateTool
                         }
                 }
             }
+            else if (dlgUpdateStepResult != null) {
+                dlgUpdateStepResult(false);
+            }
         }
 
         //-----------------------------------------------------------------------------------------------------------
@@ -194,22 +201,37 @@ namespace UpdateTool
                                         if (dlgUpdateStepStateInfo != null) {
                                             dlgUpdateStepStateInfo("Error: Set time on the controller not possible.", "Error: Set time on the controller not possible.", false, TypeProgressAction.Error, 0);
                                         }
+                                        if (dlgUpdateStepResult != null) {
+                                            dlgUpdateStepResult(false);
+                                        }
                                     }
                                 }
                                 else {
                                     this.GetFullComponentsList();
                                 }
                             }
+                            else if (dlgUpdateStepResult != null) {
+                                dlgUpdateStepResult(false);
+                            }
+                        }
+                        else if (dlgUpdateStepResult != null) {
+                            dlgUpdateStepResult(false);
                         }
                     }
                     else {
                         if (dlgUpdateStepStateInfo != null) {
                             dlgUpdateStepStateInfo("Error: Read current time not possible", "Error: Read current time not possible", false, TypeProgressAction.Error, 0);
                         }
+                        if (dlgUpdateStepResult != null) {
+                            dlgUpdateStepResult(false);
+                        }
                     }
                 } else {
                     if (dlgUpdateStepStateInfo != null) {
                         dlgUpdateStepStateInfo("Error: Read current time not possible", "Error: Read current time not possible", false, TypeProgressAction.Error, 0);
+                    }
+                    if (dlgUpdateStepResult != null) {
+                        dlgUpdateStepResult(false);
                     }
                 }
             }
@@ -239,6 +261,9 @@ namespace UpdateTool
                             if (dlgUpdateStepStateInfo != null) {
                                 dlgUpdateStepStateInfo("Set controller time not possible", "Set controller time not possible", false, TypeProgressAction.NoAction, 0);
                             }
+                            if (dlgUpdateStepResult != null) {
+                                dlgUpdateStepResult(false);
+                            }
                             break;
                         }
                     case RestDeviceResult.TypeResult.Ok: {
@@ -264,6 +289,9 @@ namespace UpdateTool
             else {
                 if (dlgUpdateStepStateInfo != null) {
                     dlgUpdateStepStateInfo("Set controller time not possible", "Set controller time not possible", false, TypeProgressAction.NoAction, 0);
+                }
+                if (dlgUpdateStepResult != null) {
+                    dlgUpdateStepResult(false);
                 }
             }
         }
@@ -294,6 +322,9 @@ namespace UpdateTool
                             break;
                         }
                 }
+            }
+            else if (dlgUpdateStepResult != null) {
+                dlgUpdateStepResult(false);
             }
         }
 
@@ -329,6 +360,9 @@ namespace UpdateTool
                 }else {
                     if (dlgUpdateStepStateInfo != null) {
                         dlgUpdateStepStateInfo("Error: Read current time not possible", "Error: Read current time not possible", false, TypeProgressAction.Error, 0);
+                    }
+                    if (dlgUpdateStepResult != null) {
+                        dlgUpdateStepResult(false);
                     }
                 }
             }

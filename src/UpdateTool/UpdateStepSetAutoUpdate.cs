@@ -60,6 +60,7 @@ namespace UpdateTool
                         break;
                     }
                 case RestDeviceResult.TypeResult.Error: {
+                        DlgRestDeviceChangeSettings(rdResult);
                         break;
                     }
             }

@@ -55,10 +55,12 @@ namespace UpdateTool
             this.flagCancel = true;
             flagResult = restDeviceAdapter.CancelRequest();
 
-            if (checkProgressTimer != null) {
-                checkProgressTimer.Dispose();
-                checkProgressTimer = null;
-                flagResult = true;
+            lock (this) {
+                if (checkProgressTimer != null) {
+                    checkProgressTimer.Dispose();
+                    checkProgressTimer = null;
+                    flagResult = true;
+                }
             }
             return flagResult;
         }
@@ -200,9 +202,11 @@ namespace UpdateTool
 
         //-----------------------------------------------------------------------------------------------------------
         private void DlgCheckProgressTimer(Object state) {
-            if (checkProgressTimer != null) {
-                checkProgressTimer.Dispose();
-                checkProgressTimer = null;
+            lock (this) {
+                if (checkProgressTimer != null) {
+                    checkProgressTimer.Dispose();
+                    checkProgressTimer = null;
+                }
             }
 
             if (this.flagCancel == true) {
@@ -225,7 +229,7 @@ namespace UpdateTool
                 }
                 else {
                     if (dlgUpdateStepResult != null) {
-                        this.dlgUpdateStepResult(true);
+                        this.dlgUpdateStepResult(flagShowError == false);
                     }
                     return;
                 }
@@ -254,6 +258,12 @@ namespace UpdateTool
                                 break;
                             }
                     }
+                }
+                else if (flagTimerActive == true) {
+                    TriggerCheckUpdatTimer();
+                }
+                else if (this.dlgUpdateStepResult != null) {
+                    this.dlgUpdateStepResult(false);
                 }
             }
             else {

@@ -3,9 +3,12 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Net;
+using System.Net.Sockets;
 using System.Reflection;
 using System.Text;
 using System.Threading;
+using Common;
 using DravaZa;
 using UpdateTool;
 using Xunit;
@@ -58,6 +61,17 @@ public class DeviceTests
         Assert.Equal(2, report.texts.FindAll(t => t.StartsWith("Time on the controller")).Count);
         Assert.NotNull(step.componentList.GetItemByName("dp2i-updater"));
         Assert.Equal(new[] { "dp2i-updater", "dp2i-gw3engine", "dp2i-webui" }, step.componentList.CalculateUpdateList(TargetList()));
+
+        // The clock goes off again (set by a new adapter's first call); a second correction is not tried.
+        var settings = new JsonItem();
+        settings.BuildAddProperty("dateTime", DateTime.UtcNow.AddMinutes(300).ToString("yyyy-MM-dd HH:mm:ss") + " UTC");
+        var body = new JsonItem();
+        body.BuildAddProperty("generalSettings", settings);
+        Assert.Equal(200, Device(5443).DoCallRestPatch("/api/v1/management/system-settings", "5000", body, "gzip", null).httpStatusCode);
+        report = new Report();
+        Connect(Device(5443), report, 1, step);
+        Assert.False(report.Wait(30));
+        Assert.Contains("Error: Set time on the controller not possible.", report.texts);
     }
 
     [Fact]
@@ -71,6 +85,23 @@ public class DeviceTests
             Assert.Contains("Connection not possible - Wrong password?", report.texts);
             Assert.False(device.IsConnected());
         }
+
+        // A device that takes the connection and never answers the login.
+        var silent = new TcpListener(IPAddress.Loopback, 0);
+        silent.Start();
+        var report2 = new Report();
+        Connect(new RestDeviceAdapter("admin", "admin", "127.0.0.1:" + ((IPEndPoint)silent.LocalEndpoint).Port, null) { RestTimeOut = 1000 }, report2);
+        Assert.False(report2.Wait(20));
+        silent.Stop();
+
+        // A device that restarted since the login refuses the old authorization.
+        var restarted = Device(5443);
+        Assert.True(restarted.CheckConnection());
+        Assert.Equal(200, Device(5443).DoCallRestPost("/api/v1/management/system-reboot", null).httpStatusCode);
+        var report3 = new Report();
+        Connect(restarted, report3);
+        Assert.False(report3.Wait(20));
+        Assert.Contains("Error: Read current time not possible", report3.texts);
     }
 
     [Fact]
@@ -89,6 +120,11 @@ public class DeviceTests
         Assert.True(report.Wait(10));
         Assert.Equal("managed", device.DoCallRestGet("/api/v1/management/system-settings", "5000", "gzip", null)
             .bodyAsJsonItem.GetPropertySubJson("softwareSettings").GetPropertyString("updateSchedule"));
+
+        report = new Report();
+        Assert.True(new UpdateStepSetAutoUpdate().Start(Device(5446), report.Result, report.Info));
+        Assert.False(report.Wait(10));
+        Assert.Contains("Error: Enable auto update not possible", report.texts);
 
         var results = new UpdateResult();
         var restart = new UpdateStepDeviceRestart { DelayTime = 2 };
@@ -137,6 +173,17 @@ public class DeviceTests
         Thread.Sleep(6000);
         Assert.Null(report.result);
         Assert.DoesNotContain(report.texts, t => t.StartsWith("Progress"));
+
+        var restart = new UpdateStepDeviceRestart { DelayTime = 60 };
+        report = new Report();
+        Assert.True(restart.Start(device, report.Result, report.Info));
+        for (int i = 0; i < 100 && !report.texts.Contains("Device restarted. Wait until rebooted..."); i++) Thread.Sleep(100);
+        Thread.Sleep(1500);
+        Assert.True(restart.Cancel());
+        Assert.False(report.Wait(5));
+        Assert.True(restart.Start(device, report.Result, report.Info));
+        Thread.Sleep(1000);
+        restart.Cancel();
     }
 
     [Fact]
@@ -150,8 +197,10 @@ public class DeviceTests
         Assert.True(report.Wait(30));
         report = new Report();
         Assert.True(new UpdateStepUpdateSnap().Start(device, report.Result, report.Info, "broken.snap", 6, false));
-        Assert.True(report.Wait(20));
+        Assert.False(report.Wait(20));
         Assert.Contains("Error: Update error " + Environment.NewLine + "Package names no snap name and version", report.texts);
+        // A new adapter's first call may be the install trigger.
+        Assert.Equal(200, Device(5445).DoCallRestPut("/updater/v1/upload/update", "5050", null, "gzip", null).httpStatusCode);
         Assert.False(new UpdateStepUpdateSnap().Start(device, report.Result, report.Info, "", 6, false));
     }
 }
