@@ -501,42 +501,48 @@ Module CommonModule
 
         '保存ファイル情報の生成
         fs = New FileStream(tofile, System.IO.FileMode.Create, System.IO.FileAccess.Write)
+        Try
 
-        '保存ファイルサイズ情報の取得
-        fLen = fResponse.ContentLength
+            '保存ファイルサイズ情報の取得
+            fLen = fResponse.ContentLength
 
-        'ファイルの読み込み
-        nDataLength = 0
-        ReDim buf(STREAMBUFFERSIZE)
-        '処理のステータス表示
-        filename = fromfile.Substring(fromfile.LastIndexOf(SMBUSEP) + 1)
-        MainForm.TSSLProcessInfo.Text = filename
+            'ファイルの読み込み
+            nDataLength = 0
+            ReDim buf(STREAMBUFFERSIZE)
+            '処理のステータス表示
+            filename = fromfile.Substring(fromfile.LastIndexOf(SMBUSEP) + 1)
+            MainForm.TSSLProcessInfo.Text = filename
 
-        Do
-            '受信データ(128KB以下)
-            'NetworkStream.Read(バイト配列,バイト配列のオフセット,読み込むバイト数);
-            nReadSize = s.Read(buf, 0, STREAMBUFFERSIZE)
+            Do
+                '受信データ(128KB以下)
+                'NetworkStream.Read(バイト配列,バイト配列のオフセット,読み込むバイト数);
+                nReadSize = s.Read(buf, 0, STREAMBUFFERSIZE)
 
-            If nReadSize = 0 Then
-                Exit Do
-            End If
-            '受信データサイズ
-            fs.Write(buf, 0, nReadSize)
+                If nReadSize = 0 Then
+                    Exit Do
+                End If
+                '受信データサイズ
+                fs.Write(buf, 0, nReadSize)
 
-            nDataLength = nDataLength + nReadSize
+                nDataLength = nDataLength + nReadSize
 
-            '進捗表示の更新
-            If (nDataLength Mod 3 = 0) Then
-                My.Application.DoEvents()
-                '処理のステータス表示
-                nProgressPercentage = CInt(nDataLength / fLen * 100)
-                MainForm.TSPBStatus.Value = nProgressPercentage
-                MainForm.TSSLProcessInfo.Text = filename + "(" + CStr(nProgressPercentage) + "%完了)"
+                '進捗表示の更新
+                If (nDataLength Mod 3 = 0) Then
+                    My.Application.DoEvents()
+                    '処理のステータス表示(サイズ不明の場合は表示しない)
+                    If fLen > 0 Then
+                        nProgressPercentage = CInt(nDataLength / fLen * 100)
+                        MainForm.TSPBStatus.Value = nProgressPercentage
+                        MainForm.TSSLProcessInfo.Text = filename + "(" + CStr(nProgressPercentage) + "%完了)"
+                    End If
 
-            End If
-        Loop
-        fs.Close()
-        s.Close()
+                End If
+            Loop
+        Finally
+            fs.Close()
+            s.Close()
+            fResponse.Close()
+        End Try
         Return True
     End Function
 
@@ -569,7 +575,9 @@ Module CommonModule
 
             rt = WNetAddConnection3(CInt(MainForm.Handle), Resource, Nothing, Nothing, CONNECT_INTERACTIVE)
             If rt = 0 Then
-                Return DownLoadFileShared(fromfile, tofile)
+                '接続後に一度だけ再取得する
+                My.Computer.Network.DownloadFile(fromfile, tofile, "", "", False, TIMEOUTTIME, True)
+                Return True
             Else
                 Throw ex
             End If
@@ -601,6 +609,7 @@ Module CommonModule
         Dim i As Integer
         For i = 0 To processes.Length - 1
             processes(i).Kill()
+            processes(i).WaitForExit()
         Next
         Return True
     End Function

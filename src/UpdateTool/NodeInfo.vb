@@ -108,6 +108,7 @@ Public Class NodeInfo
         If (hassubfile And subfiles_archived.ToUpper.Equals(SMBOPTIONYES)) Then
             subfilesarchived = True
         End If
+        Return True
     End Function
     ' ファイルの取得
     Public Function GetUpdateFile(ByVal upmode As String) As Boolean
@@ -207,9 +208,8 @@ Public Class NodeInfo
         DownloadFile(sourcefilename, copyfilename)
         ' ファイルの解凍をここで行う
         Dim processName As String = CABEXTRACT
-        Dim extractprocess As Process = System.Diagnostics.Process.Start(processName, CABEXTRACTCOMMANDARGS & """" & Replace(WorkUpdateFileRootFullPath, SMBUSEP, SMBFSEP) & """ """ & copyfilename & """")
-        extractprocess.WaitForExit(EXTRACTTIMEOUTTIME)
-        If extractprocess.ExitCode <> 0 Then
+        Dim extractprocess As Process = System.Diagnostics.Process.Start(processName, CABEXTRACTCOMMANDARGS & """" & target_expand_path & """ """ & copyfilename & """")
+        If Not extractprocess.WaitForExit(EXTRACTTIMEOUTTIME) OrElse extractprocess.ExitCode <> 0 Then
             Return False
         End If
         Return True

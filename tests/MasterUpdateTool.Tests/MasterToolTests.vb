@@ -137,6 +137,21 @@ Public Class MasterToolTests
     Public Sub DownloadFile_ShowsItsProgressOnTheStatusStrip()
         Assert.True(DownloadFile(SiteUrl & "/files/Master.dat", Path.Combine(app, "copy.dat")))
         Assert.Equal((100, "Master.dat(100%完了)"), (form.TSPBStatus.Value, form.TSSLProcessInfo.Text))
+
+        ' A server that sends no content length
+        Dim server As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        server.Start()
+        Dim answer As Threading.Tasks.Task = Threading.Tasks.Task.Run(
+            Sub()
+                Using client As Net.Sockets.TcpClient = server.AcceptTcpClient(), stream As Net.Sockets.NetworkStream = client.GetStream()
+                    stream.Read(New Byte(4095) {}, 0, 4096)
+                    Dim reply As Byte() = Text.Encoding.ASCII.GetBytes("HTTP/1.0 200 OK" & vbCrLf & vbCrLf & "abc")
+                    stream.Write(reply, 0, reply.Length)
+                End Using
+            End Sub)
+        Assert.True(DownloadFile("http://127.0.0.1:" & CType(server.LocalEndpoint, Net.IPEndPoint).Port & "/files/Chunked.dat", Path.Combine(app, "chunked.dat")))
+        Assert.Equal("abc", File.ReadAllText(Path.Combine(app, "chunked.dat")))
+        server.Stop()
     End Sub
 
     Private Function Node(ByVal fileName As String, ByVal version As String, Optional ByVal attributes As String = "includecontent=""1""") As NodeInfo
@@ -151,7 +166,7 @@ Public Class MasterToolTests
         Assert.True(info.CheckVersion())
         Assert.True(info.IsUpdate())
         info = Node("<FileName>/Master.dat</FileName>", "1.0")
-        info.CheckVersion()
+        Assert.True(info.CheckVersion())
         Assert.Equal((False, "1.0", True), (info.IsUpdate(), info.GetFileCurrentFileVersion(), info.IsHasSubFile()))
         info = Node("<FileName>/Master.dat</FileName>", "1.1")
         info.CheckVersion()
