@@ -518,6 +518,10 @@ namespace UpdateTool
             {
                 TextOut("Error: error update --- Stop");
                 updateStepIndex = -1;
+                this.ProgressBarStop();
+                this.VisibleControl(label_UpdateCount, false);
+                this.VisibleControl(btn_Update, false);
+                this.VisibleControl(btn_Close, true);
             }
         }
 
@@ -530,6 +534,10 @@ namespace UpdateTool
             else
             {
                 TextOut("Error: error update --- Stop");
+                this.ProgressBarStop();
+                this.VisibleControl(label_UpdateCount, false);
+                this.VisibleControl(btn_Update, false);
+                this.VisibleControl(btn_Close, true);
             }
 
         }
