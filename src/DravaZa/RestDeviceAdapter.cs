@@ -130,7 +130,7 @@ namespace DravaZa
             }
         }
 
-        private static bool ValidateDeviceCertificate(object sender, X509Certificate cert, X509Chain chainX, SslPolicyErrors sslPolicyErrors)
+        private static bool ValidateDeviceCertificate(object sender, X509Certificate cert, X509Chain chain, SslPolicyErrors sslPolicyErrors)
         {
             if (sslPolicyErrors == SslPolicyErrors.None) return true;
             HttpWebRequest request = sender as HttpWebRequest;
@@ -238,13 +238,13 @@ namespace DravaZa
                     try
                     {
                         httpCancellationTokenSource = new CancellationTokenSource();
-                        Task<HttpResponseMessage> taskA = httpClient.PostAsync("https://" + ipAddress + "/auth/login", content, httpCancellationTokenSource.Token);
-                        if (!taskA.Wait(restTimeOut))
+                        Task<HttpResponseMessage> task = httpClient.PostAsync("https://" + ipAddress + "/auth/login", content, httpCancellationTokenSource.Token);
+                        if (!task.Wait(restTimeOut))
                         {
                             httpCancellationTokenSource.Cancel();
                             return false;
                         }
-                        response = taskA.Result;
+                        response = task.Result;
                         httpCancellationTokenSource = null;
                     }
                     catch

@@ -182,7 +182,7 @@ namespace DaliCommunication.Adapter.Lan.Forms
         /// An empty user name or password just returns, so the dialog stays open without a message
         /// until both are filled.
         /// </summary>
-        private void btn_Ok_Click(object senderX, EventArgs e)
+        private void btn_Ok_Click(object sender, EventArgs e)
         {
             if (string.IsNullOrEmpty(textBoxControl_UserName.Text))
             {
