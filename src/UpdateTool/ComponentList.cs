@@ -396,7 +396,7 @@ namespace UpdateTool
                 ComponentTargetItem componentTargetItem;
                 ComponentListItem componentListItem;
 
-                componentTargetItem = parComponentTarget.GetItembyIndex(i);
+                componentTargetItem = parComponentTarget.GetItemByIndex(i);
                 if (componentTargetItem != null)
                 {
                     componentListItem = this.GetItemByName(componentTargetItem.name);

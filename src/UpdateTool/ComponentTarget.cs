@@ -292,7 +292,7 @@ namespace UpdateTool
         /// <summary>
         /// Returns null for an index outside 0..Count-1 instead of throwing.
         /// </summary>
-        public ComponentTargetItem GetItembyIndex(int parIndex)
+        public ComponentTargetItem GetItemByIndex(int parIndex)
         {
             if ((parIndex >= 0) && (parIndex < data.Count))
             {

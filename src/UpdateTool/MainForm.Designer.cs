@@ -122,7 +122,7 @@ namespace UpdateTool
 
             for (int i = componentTarget.Count; i >= 0 ; i--)
             {
-                ComponentTargetItem targetItem = componentTarget.GetItembyIndex(i);
+                ComponentTargetItem targetItem = componentTarget.GetItemByIndex(i);
                 if (targetItem != null)
                 {
                     if (targetItem.CheckExistUpdateFile() != true)
