@@ -156,7 +156,7 @@ namespace UpdateTool
         public bool ReadJsonFile(String parFileName, int parMinVersion, StringBuilder parError)
         {
             Common.JsonItem jsonItem = jsonFileReader.ReadFile(parFileName);
-            Common.JsonItem jsonItem2;
+            Common.JsonItem jsonTargetList;
 
             if (jsonItem != null)
             {
@@ -171,32 +171,32 @@ namespace UpdateTool
                 flagAutoUpdateEnable = jsonItem.GetPropertyBool("autoUpdateEnable", false);
 				flagAutoUpdateDisable = jsonItem.GetPropertyBool("autoUpdateDisable", false);
 
-                jsonItem2 = jsonItem.GetPropertyArray("targetList");
+                jsonTargetList = jsonItem.GetPropertyArray("targetList");
                 // A missing targetList array is not an error: the method returns true with no
                 // items added.
-                if (jsonItem2 != null)
+                if (jsonTargetList != null)
                 {
-                    for (int i=0; i<jsonItem2.Count; i++)
+                    for (int i=0; i<jsonTargetList.Count; i++)
                     {
                         bool ok = true;
-                        Common.JsonItem jsonItem3;
+                        Common.JsonItem jsonTargetItem;
 
                         // A null result here skips the entry without any error line.
-                        jsonItem3 = jsonItem2.GetArrayItemAsCollection(i);
-                        if (jsonItem3 != null)
+                        jsonTargetItem = jsonTargetList.GetArrayItemAsCollection(i);
+                        if (jsonTargetItem != null)
                         {
-                            String name=jsonItem3.GetPropertyString("name");
-                            String fileName=jsonItem3.GetPropertyString("fileName");
-                            int versionMajor = jsonItem3.GetPropertyInt("versionMajor", -1);
-                            int versionMinor = jsonItem3.GetPropertyInt("versionMinor", -1);
+                            String name=jsonTargetItem.GetPropertyString("name");
+                            String fileName=jsonTargetItem.GetPropertyString("fileName");
+                            int versionMajor = jsonTargetItem.GetPropertyInt("versionMajor", -1);
+                            int versionMinor = jsonTargetItem.GetPropertyInt("versionMinor", -1);
                             // The file's "versionPatch" key fills versionPatch_1 and
                             // "versionPatch2" fills versionPatch_2.
-                            int versionPatch_1 = jsonItem3.GetPropertyInt("versionPatch", -1);
-                            int versionPatch_2 = jsonItem3.GetPropertyInt("versionPatch2", -1);
-                            bool flagDowngrade = jsonItem3.GetPropertyBool("flagDowngrade", false);
-                            bool flagRestart =  jsonItem3.GetPropertyBool("flagRestart", false);
-                            bool flagNoProgress =  jsonItem3.GetPropertyBool("flagNoProgress", false);
-                            int updateTime = jsonItem3.GetPropertyInt("updateTime", 200);
+                            int versionPatch_1 = jsonTargetItem.GetPropertyInt("versionPatch", -1);
+                            int versionPatch_2 = jsonTargetItem.GetPropertyInt("versionPatch2", -1);
+                            bool flagDowngrade = jsonTargetItem.GetPropertyBool("flagDowngrade", false);
+                            bool flagRestart =  jsonTargetItem.GetPropertyBool("flagRestart", false);
+                            bool flagNoProgress =  jsonTargetItem.GetPropertyBool("flagNoProgress", false);
+                            int updateTime = jsonTargetItem.GetPropertyInt("updateTime", 200);
 
                             // All three checks run, so one faulty entry can add up to three lines;
                             // name may be empty inside the later messages.
