@@ -425,7 +425,7 @@ namespace UpdateTool
         /// </summary>
         public bool CheckUpdateResult(int parUpdateStepIndex, ComponentTarget parComponentTarget, UpdateResult parUpdateResult)
         {
-	        bool flagAbort = false;
+	        bool flagOk = false;
             String name;
 
             name = ComponentTarget.GetUpdateOrderByIndex(parUpdateStepIndex);
@@ -448,18 +448,18 @@ namespace UpdateTool
                         else
                         {
                         	parUpdateResult.Add(name, true);
-                        	flagAbort = true;
+                        	flagOk = true;
                         }
                     }
                     else
                     {
                         parUpdateResult.Add(name, true);
-                        flagAbort = true;
+                        flagOk = true;
                     }
                 }
             }
        		
-       		return flagAbort;
+       		return flagOk;
         }
 
 
