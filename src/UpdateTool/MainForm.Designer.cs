@@ -47,9 +47,9 @@ namespace UpdateTool
         private UpdateStepSetAutoUpdate updateStepSetAutoUpdate = null;
         private UpdateStepUpdateSnap updateStepUpdateSnap = null;
         private UpdateStepDeviceRestart updateStepDeviceRestart = null;
-        const int conWidt = 1031;
-        const int conHight_Small = 149;
-        const int conHight_Large = 589;
+        const int conWidth = 1031;
+        const int conHeight_Small = 149;
+        const int conHeight_Large = 589;
         private Button btn_Connect;
         private Label label1;
         private System.Windows.Forms.TextBox textBox_IpAddress;
@@ -88,7 +88,7 @@ namespace UpdateTool
 
         private void MainForm_Load(object sender, EventArgs e)
         {
-            Size = new Size(conWidt, conHight_Small);
+            Size = new Size(conWidth, conHeight_Small);
 
             this.Text = "DALI PRO 2 IoT - FW Update Tool" + " (" + Common.Version.GetProgVersion(false, false) + ")";
 
@@ -666,13 +666,13 @@ namespace UpdateTool
             {
                 flagSizeBig = false;
                 this.btn_ShowMore.Text = "Show more";
-                this.Size = new Size(conWidt, conHight_Small);
+                this.Size = new Size(conWidth, conHeight_Small);
             }
             else
             {
                 flagSizeBig = true;
                 this.btn_ShowMore.Text = "Show less";
-                this.Size = new Size(conWidt, conHight_Large);
+                this.Size = new Size(conWidth, conHeight_Large);
             }
 
         }
