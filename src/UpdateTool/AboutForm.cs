@@ -28,7 +28,7 @@ namespace UpdateTool
 
         private Button btn_Close;
         private Label label_AboutAddress;
-        private Label label_AboutDaliUnitCopyrightTitle;
+        private Label label_AboutDaliUnitAddressTitle;
         private Label label_AboutDaliUnitHomepageTitle;
         private LinkLabel label_AboutHomepage;
         private Label label_AboutSoftwareVersion;
@@ -80,7 +80,7 @@ namespace UpdateTool
         {
             this.btn_Close = new System.Windows.Forms.Button();
             this.label_AboutAddress = new System.Windows.Forms.Label();
-            this.label_AboutDaliUnitCopyrightTitle = new System.Windows.Forms.Label();
+            this.label_AboutDaliUnitAddressTitle = new System.Windows.Forms.Label();
             this.label_AboutDaliUnitHomepageTitle = new System.Windows.Forms.Label();
             this.label_AboutHomepage = new System.Windows.Forms.LinkLabel();
             this.label_AboutSoftwareVersion = new System.Windows.Forms.Label();
@@ -115,17 +115,17 @@ namespace UpdateTool
             this.label_AboutAddress.TabIndex = 59;
             this.label_AboutAddress.Text = "Example Vendor GmbH, Sample Street 1, 12345 Sampletown, Germany";
             // 
-            // label_AboutDaliUnitCopyrightTitle
+            // label_AboutDaliUnitAddressTitle
             // 
-            this.label_AboutDaliUnitCopyrightTitle.Font = new System.Drawing.Font("Microsoft Sans Serif", 8.25F, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, ((byte)(0)));
-            this.label_AboutDaliUnitCopyrightTitle.ForeColor = System.Drawing.Color.Black;
-            this.label_AboutDaliUnitCopyrightTitle.Location = new System.Drawing.Point(22, 107);
-            this.label_AboutDaliUnitCopyrightTitle.Margin = new System.Windows.Forms.Padding(2, 0, 2, 0);
-            this.label_AboutDaliUnitCopyrightTitle.Name = "label_AboutDaliUnitCopyrightTitle";
-            this.label_AboutDaliUnitCopyrightTitle.Size = new System.Drawing.Size(94, 14);
-            this.label_AboutDaliUnitCopyrightTitle.TabIndex = 58;
-            this.label_AboutDaliUnitCopyrightTitle.Text = "Address";
-            this.label_AboutDaliUnitCopyrightTitle.TextAlign = System.Drawing.ContentAlignment.TopRight;
+            this.label_AboutDaliUnitAddressTitle.Font = new System.Drawing.Font("Microsoft Sans Serif", 8.25F, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, ((byte)(0)));
+            this.label_AboutDaliUnitAddressTitle.ForeColor = System.Drawing.Color.Black;
+            this.label_AboutDaliUnitAddressTitle.Location = new System.Drawing.Point(22, 107);
+            this.label_AboutDaliUnitAddressTitle.Margin = new System.Windows.Forms.Padding(2, 0, 2, 0);
+            this.label_AboutDaliUnitAddressTitle.Name = "label_AboutDaliUnitAddressTitle";
+            this.label_AboutDaliUnitAddressTitle.Size = new System.Drawing.Size(94, 14);
+            this.label_AboutDaliUnitAddressTitle.TabIndex = 58;
+            this.label_AboutDaliUnitAddressTitle.Text = "Address";
+            this.label_AboutDaliUnitAddressTitle.TextAlign = System.Drawing.ContentAlignment.TopRight;
             // 
             // label_AboutDaliUnitHomepageTitle
             // 
@@ -235,7 +235,7 @@ namespace UpdateTool
             this.Controls.Add(this.label_AboutSoftwareVersion);
             this.Controls.Add(this.label_AboutDaliUnitSoftwareVersionTitle);
             this.Controls.Add(this.label_AboutAddress);
-            this.Controls.Add(this.label_AboutDaliUnitCopyrightTitle);
+            this.Controls.Add(this.label_AboutDaliUnitAddressTitle);
             this.Controls.Add(this.label_AboutDaliUnitHomepageTitle);
             this.Controls.Add(this.label_AboutHomepage);
             this.Controls.Add(this.btn_Close);
