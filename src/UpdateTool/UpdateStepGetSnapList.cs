@@ -148,7 +148,7 @@ namespace UpdateTool
             if (restDeviceAdapter.CheckConnection() == true) {
                 this.currentDateTime = DateTime.Now;
 
-                RestDeviceResult rdResult = restDeviceAdapter.DoCallRestGet("/api/v1/management/system-settings", "5000", "gzip", DlgRestDeviceResultSystemSettings);
+                RestDeviceResult rdResult = restDeviceAdapter.DoCallRestGet("/api/v1/management/system-settings", "5000", RestDeviceAdapter.conCompression_GZip, DlgRestDeviceResultSystemSettings);
                 switch (rdResult.result) {
                     case RestDeviceResult.TypeResult.Wait: {
                             break;
@@ -252,7 +252,7 @@ namespace UpdateTool
             body.BuildAddProperty("generalSettings", sysDateTime);
 
             if (body.IsEmpty() == false) {
-                RestDeviceResult rdResult = restDeviceAdapter.DoCallRestPatch("/api/v1/management/system-settings", "5000", body, "gzip", DlgUpdateControllerTime);
+                RestDeviceResult rdResult = restDeviceAdapter.DoCallRestPatch("/api/v1/management/system-settings", "5000", body, RestDeviceAdapter.conCompression_GZip, DlgUpdateControllerTime);
                 switch (rdResult.result) {
                     case RestDeviceResult.TypeResult.Wait: {
                             break;
@@ -303,7 +303,7 @@ namespace UpdateTool
                 dlgUpdateStepStateInfo("Get component list...", "Analyse device state", true, TypeProgressAction.AnyAction, 0);
             }
             if (restDeviceAdapter.CheckConnection() == true) {
-                RestDeviceResult rdResult = restDeviceAdapter.DoCallRestGet("/api/v1/about-system/snaps-list", "5000", "gzip", DlgUpdateComponentsList);
+                RestDeviceResult rdResult = restDeviceAdapter.DoCallRestGet("/api/v1/about-system/snaps-list", "5000", RestDeviceAdapter.conCompression_GZip, DlgUpdateComponentsList);
                 switch (rdResult.result) {
                     case RestDeviceResult.TypeResult.Wait: {
                             break;

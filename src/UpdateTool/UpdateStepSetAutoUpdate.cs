@@ -49,7 +49,7 @@ namespace UpdateTool
             }
 
             body.BuildAddProperty("softwareSettings", jSoftwareSettings);
-            RestDeviceResult rdResult = restDeviceAdapter.DoCallRestPatch("/api/v1/management/system-settings", "5000", body, "gzip", DlgRestDeviceChangeSettings);
+            RestDeviceResult rdResult = restDeviceAdapter.DoCallRestPatch("/api/v1/management/system-settings", "5000", body, RestDeviceAdapter.conCompression_GZip, DlgRestDeviceChangeSettings);
 
             switch (rdResult.result) {
                 case RestDeviceResult.TypeResult.Wait: {

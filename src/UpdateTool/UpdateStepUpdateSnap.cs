@@ -91,7 +91,7 @@ namespace UpdateTool
                 dlgUpdateStepStateInfo("Transfer file...", "Transfer file...", true, TypeProgressAction.AnyAction, 0);
             }
 
-            RestDeviceResult rdResult = restDeviceAdapter.DoCallRestPostMultipartFormData("/updater/v1/upload", "5050", buffer, fileName, "none", DlgRestDeviceResultUpload);
+            RestDeviceResult rdResult = restDeviceAdapter.DoCallRestPostMultipartFormData("/updater/v1/upload", "5050", buffer, fileName, RestDeviceAdapter.conCompression_None, DlgRestDeviceResultUpload);
 
             switch (rdResult.result) {
                 case RestDeviceResult.TypeResult.Wait: {
@@ -132,7 +132,7 @@ namespace UpdateTool
                         dlgUpdateStepStateInfo("Trigger update...", "Start Update", true, TypeProgressAction.Value, 0);
                     }
 
-                    RestDeviceResult rdResult = restDeviceAdapter.DoCallRestPut("/updater/v1/upload/update", "5050", null,  "gzip", this.DlgRestDeviceResultStartUpdate);
+                    RestDeviceResult rdResult = restDeviceAdapter.DoCallRestPut("/updater/v1/upload/update", "5050", null, RestDeviceAdapter.conCompression_GZip, this.DlgRestDeviceResultStartUpdate);
                     switch (rdResult.result) {
                         case RestDeviceResult.TypeResult.Wait: {
                                 break;
@@ -237,7 +237,7 @@ namespace UpdateTool
             }
             if (flagNoProgress == false) {
                 if (restDeviceAdapter.CheckConnection() == true) {
-                    RestDeviceResult rdResult = this.restDeviceAdapter.DoCallRestGet("/updater/v1/upload/progress", "5050", "gzip", DlgRestDeviceResultCheckProgress);
+                    RestDeviceResult rdResult = this.restDeviceAdapter.DoCallRestGet("/updater/v1/upload/progress", "5050", RestDeviceAdapter.conCompression_GZip, DlgRestDeviceResultCheckProgress);
                     switch (rdResult.result) {
                         case RestDeviceResult.TypeResult.Wait: {
                                 break;
