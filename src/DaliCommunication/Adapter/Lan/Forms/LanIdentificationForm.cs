@@ -151,11 +151,11 @@ namespace DaliCommunication.Adapter.Lan.Forms
                 }
                 else
                 {
-                    label_UserName.Text = Resource.GetString("IDS_UserName");
+                    label_UserName.Text = Resource.GetString(Common.TxtId.IDS_UserName);
                 }
             }
 
-            label_Password.Text = Resource.GetString("IDS_Password");
+            label_Password.Text = Resource.GetString(Common.TxtId.IDS_Password);
 
             btn_Ok.Text = Resource.GetString(TxtId.IDS_B_Ok);
             btn_Cancel.Text = Resource.GetString(TxtId.IDS_B_Cancel);
