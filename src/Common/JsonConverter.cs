@@ -370,7 +370,6 @@ namespace Common
                                     // element item and read it as a quoted value.
                                     case ModeType.ArrayStart:
                                         {
-                                            mode = ModeType.ValueStart;
                                             mode = ModeType.ValueStartString;
                                             if (actualItem == null && nodeItem.jsonItemType == JsonItem.JsonItemType.Array)
                                             {
