@@ -2,7 +2,7 @@ Imports System.Diagnostics
 Imports System.Reflection
 Imports System.Xml.XPath
 
-' The tool's jobs through MainForm, DConfig, NodeInfo and CommonModule as the program joins them,
+' The tool's work through MainForm, DConfig, NodeInfo and CommonModule as the program joins them,
 ' against the update site that the test command serves on port 8001 and tinyproxy on port 8888.
 Public Class MasterToolTests
     Private Shared ReadOnly SiteUrl As String = "http://127.0.0.1:8001"
