@@ -183,7 +183,7 @@ namespace UpdateTool
                         dlgUpdateStepStateInfo("Update started...", "Update started", true, TypeProgressAction.Value, 0);
                     }
                 }
-                TriggerCheckUpdatTimer();
+                TriggerCheckUpdateTimer();
             } else {
                 if (dlgUpdateStepStateInfo != null) {
                     dlgUpdateStepStateInfo("Error: Update start not possible", "Update can not be started", false, TypeProgressAction.NoAction, 0);
@@ -195,7 +195,7 @@ namespace UpdateTool
         }
 
         //-----------------------------------------------------------------------------------------------------------
-        private void TriggerCheckUpdatTimer() {
+        private void TriggerCheckUpdateTimer() {
 
             checkProgressTimer = new System.Threading.Timer(this.DlgCheckProgressTimer, null, 4000, Timeout.Infinite);
         }
@@ -244,7 +244,7 @@ namespace UpdateTool
                             }
                         case RestDeviceResult.TypeResult.Error: {
                                 if (flagTimerActive == true) {
-                                    TriggerCheckUpdatTimer();
+                                    TriggerCheckUpdateTimer();
                                 }
                                 else {
                                     if (this.dlgUpdateStepResult != null) {
@@ -260,14 +260,14 @@ namespace UpdateTool
                     }
                 }
                 else if (flagTimerActive == true) {
-                    TriggerCheckUpdatTimer();
+                    TriggerCheckUpdateTimer();
                 }
                 else if (this.dlgUpdateStepResult != null) {
                     this.dlgUpdateStepResult(false);
                 }
             }
             else {
-                TriggerCheckUpdatTimer();
+                TriggerCheckUpdateTimer();
             }
         }
 
@@ -298,7 +298,7 @@ namespace UpdateTool
                             }
                         }
                     }
-                    TriggerCheckUpdatTimer();
+                    TriggerCheckUpdateTimer();
                 }
                 else {
 
@@ -312,7 +312,7 @@ namespace UpdateTool
                     }
 
                     if (i < 100) {
-                        TriggerCheckUpdatTimer();
+                        TriggerCheckUpdateTimer();
                     }
                     else {
 
@@ -326,7 +326,7 @@ namespace UpdateTool
                 if (this.dlgUpdateStepStateInfo != null) {
                     this.dlgUpdateStepStateInfo("Error: Get progress not possible", null, false, TypeProgressAction.Noting, 0);
                 }
-                TriggerCheckUpdatTimer();
+                TriggerCheckUpdateTimer();
             }
         }
     }
